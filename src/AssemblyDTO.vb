@@ -1,0 +1,4 @@
+Public Class AssemblyDTO
+    Public Property AssemblyName As String
+    Public Property AssemblyDirectory As String
+End Class
