@@ -448,7 +448,7 @@ Public Class R_Download
             End If
 
             Dim lcSubFolder As String
-            If laVal.Length > 2 Then
+            If laVal.Length > 2 AndAlso Not String.IsNullOrWhiteSpace(laVal(2)) Then
                 lcSubFolder = laVal(2).Replace("\", "/").Trim()
                 If Not lcSubFolder.EndsWith("/") Then lcSubFolder += "/"
                 If Not IsInsideFolder(lcLocation, Path.Combine(lcLocation, laVal(2))) Then

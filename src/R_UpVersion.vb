@@ -352,9 +352,10 @@ Public Class R_UpVersion
             Dim lcFinishDirectory As String
 
             For Each lcFiles As String In IO.Directory.GetFiles(pcDirectory)
-                ' Files directly in the starting folder get an empty subfolder value.
+                ' Files directly in the starting folder get an empty subfolder value, or in
+                ' OTHER_DIRECTORY the name of their folder.
                 If pcDirectory.Trim.Equals(pcOriginalDirectory.Trim, StringComparison.InvariantCultureIgnoreCase) Then
-                    lcFinishDirectory = ""
+                    lcFinishDirectory = IIf(plCreateOriginalDirectory, IO.Path.GetFileName(pcOriginalDirectory).Trim, "")
                 Else
                     ' Example: with original ...\Main and current ...\Main\Sub\Deep, the value is
                     ' Sub\Deep. For OTHER_DIRECTORY with original ...\Extra, it becomes
