@@ -181,8 +181,8 @@ Public Class R_UpVersion
             'Add Section
             _IniFile.AddSection(C_VERSION)
 
-            'Add Version
-            _IniFile.SetKeyValue(C_VERSION, C_VERSION, NextVersion.Trim, False)
+            'Add Version: that of the folder written, the last version's own or the next
+            _IniFile.SetKeyValue(C_VERSION, C_VERSION, If(lcTrgDir = lcSrcDir, _LastVersion, NextVersion).Trim, False)
 
             'Add Section
             _IniFile.AddSection(C_DIRECTORY)
