@@ -343,7 +343,8 @@ Public Class R_Download
             loSection = _IniFile.GetSection(Path.GetFileNameWithoutExtension(pcFileName))
             If loSection IsNot Nothing Then
                 For Each loKey As R_IniFile.R_IniSection.R_IniKey In loSection.Keys
-                    DownloadKey("[DownloadOnDemandFile]", lcOnDemandUrl, loWebClient, loKey)
+                    ' A reference that the publisher found in Resources is fetched from there.
+                    DownloadKey("[DownloadOnDemandFile]", If(String.IsNullOrEmpty(_IniFile.GetKeyValue("RESOURCES_ASSEMBLY", loKey.GetName().Trim())), lcOnDemandUrl, lcResourcesUrl), loWebClient, loKey)
                     DownloadResources("[DownloadOnDemandFile]", lcResourcesUrl, loWebClient, loKey.GetName().Trim())
                 Next
             End If

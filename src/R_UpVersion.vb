@@ -417,17 +417,17 @@ Public Class R_UpVersion
 
                 'masukkan directory resource dari modul, untuk directory resource yang sesuai dengan rules
                 'Hanya pada ondemand directory
-                If llstAssemblyDTO.Count > 0 Then
-                    ' Only for programs inside Programs is the sibling Resources folder searched
-                    ' too. The check is case sensitive.
-                    If lcCurrentDirectory.Equals(ONDEMAND_DIRECTORY) Then
-                        lcResourceDirectory = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(pcDirectory), RESOURCES_DIRECTORY)
-                        llstAssemblyDTO.AddRange((From x In lassmProgram.GetReferencedAssemblies()
-                                                  Where IO.File.Exists(IO.Path.Combine(lcResourceDirectory, x.Name) & ".dll")
-                                                  Select New AssemblyDTO() With {.AssemblyName = x.Name, .AssemblyDirectory = lcResourceDirectory}
-                                                  ).ToList())
-                    End If
+                ' Only for programs inside Programs is the sibling Resources folder searched
+                ' too. The check is case sensitive.
+                If lcCurrentDirectory.Equals(ONDEMAND_DIRECTORY) Then
+                    lcResourceDirectory = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(pcDirectory), RESOURCES_DIRECTORY)
+                    llstAssemblyDTO.AddRange((From x In lassmProgram.GetReferencedAssemblies()
+                                              Where IO.File.Exists(IO.Path.Combine(lcResourceDirectory, x.Name) & ".dll")
+                                              Select New AssemblyDTO() With {.AssemblyName = x.Name, .AssemblyDirectory = lcResourceDirectory}
+                                              ).ToList())
+                End If
 
+                If llstAssemblyDTO.Count > 0 Then
                     ' The section is only created when at least one local reference was found.
                     ' Recursive calls pass False and write into the caller's section.
                     If plCreateSection Then _IniFile.AddSection(pcSection)

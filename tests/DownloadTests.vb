@@ -29,7 +29,7 @@ Public Class DownloadTests
         Next
 
         Assert.Equal(0, RunExample(lcClient, "download " & lcUrl & " RDeployment.Tests.dll").ExitCode)
-        For Each lcName As String In {"RDeployment.Tests.dll", "xunit.assert.dll", "RDeployment.Tests.en.txt", "App.exe.config"}
+        For Each lcName As String In {"RDeployment.Tests.dll", "xunit.assert.dll", "xunit.abstractions.dll", "RDeployment.Tests.en.txt", "App.exe.config"}
             Assert.True(File.Exists(Path.Combine(lcClient, lcName)), lcName)
         Next
 

@@ -22,8 +22,8 @@ Friend Module TestData
 
     ''' <summary>
     ''' A deploy folder whose UpdateFiles hold Main (a file and Sub\readme.txt), Programs (this test
-    ''' assembly with its reference xunit.assert), Resources (the program's resource) and Extra
-    ''' (top.txt and Sub\deep.txt).
+    ''' assembly with its references xunit.assert and xunit.core), Resources (the program's resource
+    ''' and xunit.abstractions, xunit.core's only reference) and Extra (top.txt and Sub\deep.txt).
     ''' </summary>
     Friend Function NewDeployFolder() As String
         Dim lcDeploy As String = NewFolder()
@@ -32,9 +32,10 @@ Friend Module TestData
             WriteFile(Path.Combine(lcUpdate, lcFile))
         Next
         Directory.CreateDirectory(Path.Combine(lcUpdate, "Programs"))
-        For Each lcName As String In {"RDeployment.Tests.dll", "xunit.assert.dll"}
+        For Each lcName As String In {"RDeployment.Tests.dll", "xunit.assert.dll", "xunit.core.dll"}
             File.Copy(Path.Combine(gcBinDir, lcName), Path.Combine(lcUpdate, "Programs", lcName))
         Next
+        File.Copy(Path.Combine(gcBinDir, "xunit.abstractions.dll"), Path.Combine(lcUpdate, "Resources", "xunit.abstractions.dll"))
         Return lcDeploy
     End Function
 

@@ -20,6 +20,7 @@ Public Class UpVersionTests
         Assert.EndsWith("||Sub", loIni.GetKeyValue("MAIN_ASSEMBLY", "readme.txt"))
         Assert.EndsWith("|", loIni.GetKeyValue("ONDEMAND_ASSEMBLY", "RDeployment.Tests.dll"))
         Assert.EndsWith("|", loIni.GetKeyValue("RDeployment.Tests", "xunit.assert.dll"))
+        Assert.EndsWith("|", loIni.GetKeyValue("xunit.core", "xunit.abstractions.dll"))
         Assert.EndsWith("||", loIni.GetKeyValue("RESOURCES_ASSEMBLY", "RDeployment.Tests.en.txt"))
         Assert.EndsWith("||Extra", loIni.GetKeyValue("OTHER_DIRECTORY", "top.txt"))
         Assert.EndsWith("||Extra\Sub", loIni.GetKeyValue("OTHER_DIRECTORY", "deep.txt"))
