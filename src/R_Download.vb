@@ -239,6 +239,8 @@ Public Class R_Download
                     If Not llWithMain Then llWithMain = True
                     liCounter += 1
                 Next
+                ' Every listed file has been tried; the ones that failed are reported now.
+                loEx2.ThrowExceptionIfErrors()
             Else
                 PelteTroLogger.Log.Error("DownloadMainFile - Main section not found EDC006")
                 loEx.Add(R_ExternalException.R_GetClassError(R_ExternalException.EDC006, , "MAIN_ASSEMBLY"))
@@ -436,6 +438,8 @@ Public Class R_Download
             Catch ex As Exception
                 loEx.Add(R_ExternalException.R_GetClassError(R_ExternalException.EDC004, , lcKeyName.Trim() & " ", "[" & poKey.Value.Trim() & "]"))
             End Try
+            ' A file without a valid time is left as it is.
+            If loEx.ErrorList.Count > 0 Then Exit Try
             Dim lcAction = ""
             If laVal.Length > 1 Then
                 lcAction = laVal(1).Trim().ToUpper()

@@ -41,20 +41,27 @@ Public Class DownloadTests
     <Fact>
     Public Sub DownloadKeyFollowsTheActionOrTheTime()
         Dim lcRemote As String = NewFolder()
-        For Each lcName As String In {"u.txt", "older.txt", "newer.txt"}
+        For Each lcName As String In {"u.txt", "older.txt", "newer.txt", "badtime.txt"}
             WriteFile(Path.Combine(lcRemote, "Main", lcName & ".rdeploy"), "new")
         Next
-        WriteVersionIni(lcRemote, "[MAIN_ASSEMBLY]", "u.txt = 20200101 10:00:00|U", "d.txt = 20200101 10:00:00|D",
+        WriteVersionIni(lcRemote, "[MAIN_ASSEMBLY]", "missing.txt = 20200101 10:00:00|", "badtime.txt = 2020-01-01|U",
+                        "u.txt = 20200101 10:00:00|U", "d.txt = 20200101 10:00:00|D",
                         "older.txt = 20200101 10:00:00|", "newer.txt = 20200101 10:00:00|")
         Dim lcClient As String = NewFolder()
-        For Each lcName As String In {"u.txt", "d.txt", "older.txt", "newer.txt"}
+        For Each lcName As String In {"u.txt", "d.txt", "older.txt", "newer.txt", "badtime.txt"}
             WriteFile(Path.Combine(lcClient, lcName), "old")
         Next
         File.SetLastWriteTime(Path.Combine(lcClient, "older.txt"), New Date(2019, 1, 1))
 
         ResetClient()
-        R_Download.DownloadMainFile(Sub(piIndex, piCount, pcName) Exit Sub, New Uri(lcRemote).AbsoluteUri, "", lcClient)
+        Dim loEx As R_Common.R_Exception = Assert.Throws(Of R_Common.R_Exception)(
+            Sub() R_Download.DownloadMainFile(Sub(piIndex, piCount, pcName) Exit Sub, New Uri(lcRemote).AbsoluteUri, "", lcClient))
 
+        ' The file missing on the server and the one without a valid time are reported, and left alone.
+        Assert.Contains("Download File(missing.txt)", loEx.Message)
+        Assert.Contains("badtime.txt has a date and time not in the format", loEx.Message)
+        Assert.False(File.Exists(Path.Combine(lcClient, "missing.txt")))
+        Assert.Equal("old", File.ReadAllText(Path.Combine(lcClient, "badtime.txt")))
         Assert.Equal("new", File.ReadAllText(Path.Combine(lcClient, "u.txt")))
         Assert.False(File.Exists(Path.Combine(lcClient, "d.txt")))
         Assert.Equal("new", File.ReadAllText(Path.Combine(lcClient, "older.txt")))
