@@ -214,11 +214,11 @@ Public Class R_Download
             llWithMain = False
 
             loSection = _IniFile.GetSection("MAIN_ASSEMBLY")
-            lnCount = loSection.KeyValues.Count
 
             loEx2 = New R_Exception
             lcKeyName = ""
             If loSection IsNot Nothing Then
+                lnCount = loSection.KeyValues.Count
                 loWebClient = New Net.WebClient()
                 loWebClient.Headers.Add(Net.HttpRequestHeader.UserAgent, ".Net client")
                 Dim liCounter = 1

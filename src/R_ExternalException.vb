@@ -36,7 +36,7 @@ Public Class R_ExternalException
             End If
         Catch ex As Exception
             lcErrDescp = "Exception Error: " & ex.Message
-            loRtn = New R_Error(pcClassErrNo, "N/A")
+            loRtn = New R_Error(pcClassErrNo, lcErrDescp)
         End Try
 
         Return loRtn
