@@ -76,11 +76,11 @@ Public Class R_UpVersion
         Dim larrFiles As String() = New String() {}
         Try
             Try
-                ' Only folder names starting with the app name are matched. A missing
+                ' Only folder names starting with the app name and "_" are matched. A missing
                 ' ApplicationFiles folder is treated the same as having no versions.
                 larrFiles = IO.Directory.GetDirectories(
                                                         IO.Path.Combine(pcDeployFolder.Trim, APPFILEFOLDER),
-                                                        pcAppName.Trim & "*"
+                                                        pcAppName.Trim & "_*"
                                                        )
             Catch lex As IO.DirectoryNotFoundException
                 'don't do anything, by default there is no file
@@ -142,6 +142,12 @@ Public Class R_UpVersion
         Dim lcUpdateFilesDir As String = IO.Path.Combine(pcDeployFolder.Trim, UPDATEFILEFOLDER)
 
         Try
+            'kondisi untuk directory
+            If Not IO.Directory.Exists(lcUpdateFilesDir & "\" & MAIN_DIRECTORY) Then Throw New Exception("Update directory doesn't have Main")
+            ' All three update subfolders must exist before anything is renamed or copied.
+            If Not IO.Directory.Exists(lcUpdateFilesDir & "\" & ONDEMAND_DIRECTORY) Then Throw New Exception("Update directory doesn't have Programs")
+            If Not IO.Directory.Exists(lcUpdateFilesDir & "\" & RESOURCES_DIRECTORY) Then Throw New Exception("Update directory doesn't have Resources")
+
             ' When a previous folder exists, the new version starts as a full copy of it. Files
             ' then get replaced by the update files.
             If plNextVersion AndAlso IO.Directory.Exists(lcSrcDir) Then
@@ -157,12 +163,6 @@ Public Class R_UpVersion
                 If Not IO.Directory.Exists(lcTrgDir) Then IO.Directory.CreateDirectory(lcTrgDir)
             End If
 
-
-            'kondisi untuk directory
-            If Not IO.Directory.Exists(lcUpdateFilesDir & "\" & MAIN_DIRECTORY) Then Throw New Exception("Update directory doesn't have Main")
-            ' All three update subfolders must exist before anything is renamed or copied.
-            If Not IO.Directory.Exists(lcUpdateFilesDir & "\" & ONDEMAND_DIRECTORY) Then Throw New Exception("Update directory doesn't have Programs")
-            If Not IO.Directory.Exists(lcUpdateFilesDir & "\" & RESOURCES_DIRECTORY) Then Throw New Exception("Update directory doesn't have Resources")
 
             'meremove extention di target directory
             AddRemoveExtentionRec(lcTrgDir, eExtensionAction.Remove)
@@ -538,6 +538,11 @@ Public Class R_UpVersion
             'If _LastVersion is not lower than pcVersion then don't need to do up version
             If _LastVersion >= pcVersion Then llDoUpdate = False
 
+            'kondisi untuk directory
+            If Not IO.Directory.Exists(lcUpdateFilesDir & "\" & MAIN_DIRECTORY) Then Throw New Exception("Update directory doesn't have Main")
+            If Not IO.Directory.Exists(lcUpdateFilesDir & "\" & ONDEMAND_DIRECTORY) Then Throw New Exception("Update directory doesn't have Programs")
+            If Not IO.Directory.Exists(lcUpdateFilesDir & "\" & RESOURCES_DIRECTORY) Then Throw New Exception("Update directory doesn't have Resources")
+
             ' The copy of the previous version only happens when that folder exists and llDoUpdate
             ' is still True.
             If llDoUpdate AndAlso IO.Directory.Exists(lcSrcDir) Then
@@ -547,11 +552,6 @@ Public Class R_UpVersion
                 If Not IO.Directory.Exists(lcTrgDir) Then IO.Directory.CreateDirectory(lcTrgDir)
             End If
 
-
-            'kondisi untuk directory
-            If Not IO.Directory.Exists(lcUpdateFilesDir & "\" & MAIN_DIRECTORY) Then Throw New Exception("Update directory doesn't have Main")
-            If Not IO.Directory.Exists(lcUpdateFilesDir & "\" & ONDEMAND_DIRECTORY) Then Throw New Exception("Update directory doesn't have Programs")
-            If Not IO.Directory.Exists(lcUpdateFilesDir & "\" & RESOURCES_DIRECTORY) Then Throw New Exception("Update directory doesn't have Resources")
 
             'meremove extention di target directory
             AddRemoveExtentionRec(lcTrgDir, eExtensionAction.Remove)
