@@ -11,8 +11,7 @@ Public Module ConstantModule
     ''' </summary>
     Public Const C_DATETIME_FORMAT As String = "yyyyMMdd HH:mm:ss"
     ''' <summary>
-    ''' The rename code uses the literal ".rdeploy", so changing this constant alone does not change
-    ''' the file names.
+    ''' The extension that published files carry on the server.
     ''' </summary>
     Public Const C_DEPLOY_EXTENTION As String = ".rdeploy"
     Public Const C_FILENAME_SPACE_REPLACE As String = " "

@@ -201,7 +201,7 @@ Public Class R_Download
 
             PelteTroLogger.Log.Debug("DownloadMainFile - Get Directory for Main")
             lcFromSub = "[DownloadMainFile] - Get Directory for Main"
-            lcMainUrl = _IniFile.GetKeyValue("DIRECTORY", "MAIN_ASSEMBLY")
+            lcMainUrl = _IniFile.GetKeyValue(C_DIRECTORY, C_MAIN_ASSEMBLY)
             If Not String.IsNullOrEmpty(lcMainUrl) Then
                 lcMainUrl = GetRemoteUrl() & lcMainUrl.Trim() & "/"
             Else
@@ -213,7 +213,7 @@ Public Class R_Download
             lcFromSub = "[DownloadMainFile] - Read Main section"
             llWithMain = False
 
-            loSection = _IniFile.GetSection("MAIN_ASSEMBLY")
+            loSection = _IniFile.GetSection(C_MAIN_ASSEMBLY)
 
             loEx2 = New R_Exception
             lcKeyName = ""
@@ -243,7 +243,7 @@ Public Class R_Download
                 loEx2.ThrowExceptionIfErrors()
             Else
                 PelteTroLogger.Log.Error("DownloadMainFile - Main section not found EDC006")
-                loEx.Add(R_ExternalException.R_GetClassError(R_ExternalException.EDC006, , "MAIN_ASSEMBLY"))
+                loEx.Add(R_ExternalException.R_GetClassError(R_ExternalException.EDC006, , C_MAIN_ASSEMBLY))
                 Exit Try
             End If
             If Not llWithMain Then
@@ -254,7 +254,7 @@ Public Class R_Download
 
             PelteTroLogger.Log.Debug("DownloadMainFile - Read Other Directory section")
             lcFromSub = "[DownloadMainFile] - Read Other Directory section"
-            loSection = _IniFile.GetSection("OTHER_DIRECTORY")
+            loSection = _IniFile.GetSection(C_OTHER_DIRECTORY)
             If loSection IsNot Nothing Then
                 PelteTroLogger.Log.Info("DownloadMainFile - Has other directory")
                 For Each loKey As R_IniFile.R_IniSection.R_IniKey In loSection.Keys
@@ -305,7 +305,7 @@ Public Class R_Download
             End If
 
             lcFromSub = "[DownloadOnDemandFile] - Get Directory for On Demand"
-            lcOnDemandUrl = _IniFile.GetKeyValue("DIRECTORY", "ONDEMAND_ASSEMBLY")
+            lcOnDemandUrl = _IniFile.GetKeyValue(C_DIRECTORY, C_ONDEMAND_ASSEMBLY)
             If Not String.IsNullOrEmpty(lcOnDemandUrl) Then
                 lcOnDemandUrl = GetRemoteUrl() & lcOnDemandUrl.Trim() & "/"
             Else
@@ -314,7 +314,7 @@ Public Class R_Download
             End If
 
             lcFromSub = "[DownloadOnDemandFile] - Get Directory for On Resources"
-            lcResourcesUrl = _IniFile.GetKeyValue("DIRECTORY", "RESOURCES_ASSEMBLY")
+            lcResourcesUrl = _IniFile.GetKeyValue(C_DIRECTORY, C_RESOURCES_ASSEMBLY)
             If Not String.IsNullOrEmpty(lcResourcesUrl) Then
                 lcResourcesUrl = GetRemoteUrl() & lcResourcesUrl.Trim() & "/"
             Else
@@ -323,7 +323,7 @@ Public Class R_Download
             End If
 
             lcFromSub = "[DownloadOnDemandFile] - Read On Demand section"
-            loSection = _IniFile.GetSection("ONDEMAND_ASSEMBLY")
+            loSection = _IniFile.GetSection(C_ONDEMAND_ASSEMBLY)
             If loSection IsNot Nothing Then
                 loWebClient = New Net.WebClient()
                 loWebClient.Headers.Add(Net.HttpRequestHeader.UserAgent, ".Net client")
@@ -337,7 +337,7 @@ Public Class R_Download
                     Exit Try
                 End If
             Else
-                loEx.Add(R_ExternalException.R_GetClassError(R_ExternalException.EDC006, , "ONDEMAND_ASSEMBLY"))
+                loEx.Add(R_ExternalException.R_GetClassError(R_ExternalException.EDC006, , C_ONDEMAND_ASSEMBLY))
                 Exit Try
             End If
 
@@ -346,7 +346,7 @@ Public Class R_Download
             If loSection IsNot Nothing Then
                 For Each loKey As R_IniFile.R_IniSection.R_IniKey In loSection.Keys
                     ' A reference that the publisher found in Resources is fetched from there.
-                    DownloadKey("[DownloadOnDemandFile]", If(String.IsNullOrEmpty(_IniFile.GetKeyValue("RESOURCES_ASSEMBLY", loKey.GetName().Trim())), lcOnDemandUrl, lcResourcesUrl), loWebClient, loKey)
+                    DownloadKey("[DownloadOnDemandFile]", If(String.IsNullOrEmpty(_IniFile.GetKeyValue(C_RESOURCES_ASSEMBLY, loKey.GetName().Trim())), lcOnDemandUrl, lcResourcesUrl), loWebClient, loKey)
                     DownloadResources("[DownloadOnDemandFile]", lcResourcesUrl, loWebClient, loKey.GetName().Trim())
                 Next
             End If
@@ -379,10 +379,10 @@ Public Class R_Download
 
         Try
             lcFromSub = pcFromSub & " - Read Resources section"
-            loSection = _IniFile.GetSection("RESOURCES_ASSEMBLY")
+            loSection = _IniFile.GetSection(C_RESOURCES_ASSEMBLY)
             If loSection IsNot Nothing Then
                 Dim lcKeyValue As Dictionary(Of String, String) = Nothing
-                lcKeyValue = _IniFile.GetKeyValues("RESOURCES_ASSEMBLY", Path.GetFileNameWithoutExtension(pcFileName.Trim()))
+                lcKeyValue = _IniFile.GetKeyValues(C_RESOURCES_ASSEMBLY, Path.GetFileNameWithoutExtension(pcFileName.Trim()))
 
                 For Each loKey As KeyValuePair(Of String, String) In lcKeyValue
                     Dim loValue = loSection.GetKey(loKey.Key.Trim())
@@ -394,7 +394,7 @@ Public Class R_Download
                     End If
                 Next
             Else
-                loEx.Add(R_ExternalException.R_GetClassError(R_ExternalException.EDC006, , "RESOURCES_ASSEMBLY"))
+                loEx.Add(R_ExternalException.R_GetClassError(R_ExternalException.EDC006, , C_RESOURCES_ASSEMBLY))
                 Exit Try
             End If
         Catch ex As Exception
@@ -434,7 +434,7 @@ Public Class R_Download
 
             Dim laVal As String() = poKey.Value.Split("|"c)
             Try
-                ltTime = Date.ParseExact(laVal(0).Trim(), "yyyyMMdd HH:mm:ss", CultureInfo.InvariantCulture)
+                ltTime = Date.ParseExact(laVal(0).Trim(), C_DATETIME_FORMAT, CultureInfo.InvariantCulture)
             Catch ex As Exception
                 loEx.Add(R_ExternalException.R_GetClassError(R_ExternalException.EDC004, , lcKeyName.Trim() & " ", "[" & poKey.Value.Trim() & "]"))
             End Try
@@ -494,7 +494,7 @@ Public Class R_Download
 
             If llFileModified Then
                 lcFromSub = pcFromSub & " - Download File(" & lcKeyName & ")"
-                poWebClient.DownloadFile(pcUrl & lcSubFolder & lcKeyName.Trim & ".rdeploy", lcTempFileName)
+                poWebClient.DownloadFile(pcUrl & lcSubFolder & lcKeyName.Trim & C_DEPLOY_EXTENTION, lcTempFileName)
             End If
 
             If llFileDeleted Then

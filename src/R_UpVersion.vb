@@ -481,7 +481,7 @@ Public Class R_UpVersion
         Select Case peAction
             Case eExtensionAction.Remove
                 ' Remove only touches files that end in .rdeploy.
-                larrFiles = FileIO.FileSystem.GetFiles(pcDirPath, FileIO.SearchOption.SearchTopLevelOnly, "*.rdeploy")
+                larrFiles = FileIO.FileSystem.GetFiles(pcDirPath, FileIO.SearchOption.SearchTopLevelOnly, "*" & C_DEPLOY_EXTENTION)
                 For Each larrFilesDir In larrFiles
                     ' Dropping the last extension turns a.dll.rdeploy back into a.dll.
                     FileIO.FileSystem.RenameFile(larrFilesDir, System.IO.Path.GetFileNameWithoutExtension(larrFilesDir))
@@ -492,7 +492,7 @@ Public Class R_UpVersion
                 larrFiles = FileIO.FileSystem.GetFiles(pcDirPath, FileIO.SearchOption.SearchTopLevelOnly, "*.*")
                 For Each larrFilesDir In larrFiles
                     If Not System.IO.Path.GetFileName(larrFilesDir).Trim.Equals(_InfoFileName, StringComparison.InvariantCultureIgnoreCase) Then
-                        FileIO.FileSystem.RenameFile(larrFilesDir, System.IO.Path.GetFileName(larrFilesDir) & ".rdeploy")
+                        FileIO.FileSystem.RenameFile(larrFilesDir, System.IO.Path.GetFileName(larrFilesDir) & C_DEPLOY_EXTENTION)
                     End If
                 Next
         End Select
