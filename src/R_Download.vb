@@ -158,7 +158,7 @@ Public Class R_Download
         Dim loWebClient As Net.WebClient = Nothing
         Dim llWithMain As Boolean
         Dim lcFromSub As String = ""
-        Dim lcFolderDeletedExt As String = ".ToDelete"
+        Dim lcFileDeletedExt As String = ".ToDelete"
         Dim loSection As R_IniFile.R_IniSection
         Dim lcMainUrl As String = Nothing
 
@@ -189,9 +189,9 @@ Public Class R_Download
             Dim loEx2 As R_Exception
             Dim lcKeyName As String
             Try
-                Dim la_deletedFiles As String() = Directory.GetFiles(lcAppPath, "*" & lcFolderDeletedExt)
-                For Each val As String In la_deletedFiles
-                    File.Delete(val)
+                Dim laDeletedFiles As String() = Directory.GetFiles(lcAppPath, "*" & lcFileDeletedExt)
+                For Each lcDeletedFile As String In laDeletedFiles
+                    File.Delete(lcDeletedFile)
                 Next
             Catch ex As Exception
 
@@ -273,8 +273,8 @@ Public Class R_Download
                 loEx.Add(ex)
             End If
 
-            For Each loerRR As R_Error In loEx.ErrorList
-                PelteTroLogger.Log.Error("DownloadMainFile - " & loerRR.ErrDescp)
+            For Each loError As R_Error In loEx.ErrorList
+                PelteTroLogger.Log.Error("DownloadMainFile - " & loError.ErrDescp)
             Next
         Finally
             If loWebClient IsNot Nothing Then
@@ -381,13 +381,12 @@ Public Class R_Download
             lcFromSub = pcFromSub & " - Read Resources section"
             loSection = _IniFile.GetSection(C_RESOURCES_ASSEMBLY)
             If loSection IsNot Nothing Then
-                Dim lcKeyValue As Dictionary(Of String, String) = Nothing
-                lcKeyValue = _IniFile.GetKeyValues(C_RESOURCES_ASSEMBLY, Path.GetFileNameWithoutExtension(pcFileName.Trim()))
+                Dim loKeyValues As Dictionary(Of String, String) = _IniFile.GetKeyValues(C_RESOURCES_ASSEMBLY, Path.GetFileNameWithoutExtension(pcFileName.Trim()))
 
-                For Each loKey As KeyValuePair(Of String, String) In lcKeyValue
-                    Dim loValue = loSection.GetKey(loKey.Key.Trim())
-                    If loValue IsNot Nothing Then
-                        DownloadKey("[" & pcFromSub & " - Resources Section]", pcResourcesUrl, poWebClient, loValue)
+                For Each loKey As KeyValuePair(Of String, String) In loKeyValues
+                    Dim loResourceKey = loSection.GetKey(loKey.Key.Trim())
+                    If loResourceKey IsNot Nothing Then
+                        DownloadKey("[" & pcFromSub & " - Resources Section]", pcResourcesUrl, poWebClient, loResourceKey)
                     Else
                         loEx.Add(R_ExternalException.R_GetClassError(R_ExternalException.EDC007, , , "[" & loKey.Key & "]"))
                         Exit Try
@@ -420,7 +419,6 @@ Public Class R_Download
         Dim llFileModified As Boolean
         Dim llFileDeleted As Boolean
         Dim llFileExists As Boolean
-        Dim lcFileDeletedExt = ".ToDelete"
         Dim lcTempFileName As String = Nothing
         Dim lcKeyName As String = Nothing
         Dim ltTime As Date

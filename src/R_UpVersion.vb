@@ -102,10 +102,10 @@ Public Class R_UpVersion
                 ' ".", which gives 1.02.0005.
                 larrFiles = _LastVersion.Split("_")
                 _LastVersion = ""
-                For Each lcFilesDir As String In larrFiles
-                    If IsNumeric(lcFilesDir) Then
+                For Each lcVersionPart As String In larrFiles
+                    If IsNumeric(lcVersionPart) Then
                         If Not String.IsNullOrEmpty(_LastVersion) Then _LastVersion &= "."
-                        _LastVersion &= lcFilesDir.Trim
+                        _LastVersion &= lcVersionPart.Trim
                     End If
                 Next
             End If
@@ -207,20 +207,20 @@ Public Class R_UpVersion
             _IniFile.AddSection(C_ONDEMAND_ASSEMBLY)
 
             'Add all list files asembly
-            For Each lcPrgmDir As String In System.IO.Directory.GetFiles(lcTrgDir & "\" & ONDEMAND_DIRECTORY, "*.dll")
+            For Each lcPrgmFile As String In System.IO.Directory.GetFiles(lcTrgDir & "\" & ONDEMAND_DIRECTORY, "*.dll")
                 'Add files assembly
                 _IniFile.SetKeyValue(
                                         C_ONDEMAND_ASSEMBLY,
-                                        IO.Path.GetFileName(lcPrgmDir),
-                                        IO.File.GetLastWriteTime(lcPrgmDir.Trim).ToString(C_DATETIME_FORMAT) & "|",
+                                        IO.Path.GetFileName(lcPrgmFile),
+                                        IO.File.GetLastWriteTime(lcPrgmFile.Trim).ToString(C_DATETIME_FORMAT) & "|",
                                         False
                                     )
 
                 'Direktori juga mengandung Reference Files
                 CreateReferenceAssembly(
                                         lcTrgDir & "\" & ONDEMAND_DIRECTORY,
-                                        IO.Path.GetFileNameWithoutExtension(lcPrgmDir),
-                                        IO.Path.GetFileNameWithoutExtension(lcPrgmDir),
+                                        IO.Path.GetFileNameWithoutExtension(lcPrgmFile),
+                                        IO.Path.GetFileNameWithoutExtension(lcPrgmFile),
                                         True
                                        )
             Next
@@ -335,7 +335,7 @@ Public Class R_UpVersion
             Dim larrDefaultDirectoryList() As String = {MAIN_DIRECTORY, ONDEMAND_DIRECTORY, RESOURCES_DIRECTORY}
             ' Except uses the default string comparer, so a folder named "main" in another case is
             ' still scanned as an other folder.
-            Dim lenumDirectoryList As IEnumerable(Of String) = (From lcDirectoryList In IO.Directory.GetDirectories(pcDirectory) Select IO.Path.GetFileName(lcDirectoryList)).Except(larrDefaultDirectoryList)
+            Dim lenumDirectoryList As IEnumerable(Of String) = (From lcDirectoryPath In IO.Directory.GetDirectories(pcDirectory) Select IO.Path.GetFileName(lcDirectoryPath)).Except(larrDefaultDirectoryList)
 
             If lenumDirectoryList.Count() > 0 Then
                 For Each lcDirectory As String In lenumDirectoryList
@@ -351,7 +351,7 @@ Public Class R_UpVersion
         Else
             Dim lcFinishDirectory As String
 
-            For Each lcFiles As String In IO.Directory.GetFiles(pcDirectory)
+            For Each lcFile As String In IO.Directory.GetFiles(pcDirectory)
                 ' Files directly in the starting folder get an empty subfolder value, or in
                 ' OTHER_DIRECTORY the name of their folder.
                 If pcDirectory.Trim.Equals(pcOriginalDirectory.Trim, StringComparison.InvariantCultureIgnoreCase) Then
@@ -367,17 +367,17 @@ Public Class R_UpVersion
                 ' root. The key is the bare file name.
                 _IniFile.SetKeyValue(
                                         pcSection,
-                                        IO.Path.GetFileName(lcFiles),
-                                        IO.File.GetLastWriteTime(lcFiles.Trim).ToString(C_DATETIME_FORMAT) & "||" & lcFinishDirectory,
+                                        IO.Path.GetFileName(lcFile),
+                                        IO.File.GetLastWriteTime(lcFile.Trim).ToString(C_DATETIME_FORMAT) & "||" & lcFinishDirectory,
                                         True
                                     )
             Next
 
             ' Subfolders keep the same original directory, so their paths stay relative to the
             ' first folder scanned.
-            For Each DirectoryList As String In IO.Directory.GetDirectories(pcDirectory)
+            For Each lcDirectory As String In IO.Directory.GetDirectories(pcDirectory)
                 ReadDirectory(
-                                DirectoryList,
+                                lcDirectory,
                                 pcSection,
                                 pcOriginalDirectory,
                                 False,
@@ -477,22 +477,22 @@ Public Class R_UpVersion
     ''' <param name="peAction">add(tambah .rdeploy) or Remove(hapus .rdeploy) di setiap files</param>
     Private Shared Sub AddRemoveExtentionRec(pcDirPath As String, peAction As eExtensionAction)
         Dim larrFiles As System.Collections.ObjectModel.ReadOnlyCollection(Of String)
-        Dim larrFilesDir As String
+        Dim lcFile As String
         Select Case peAction
             Case eExtensionAction.Remove
                 ' Remove only touches files that end in .rdeploy.
                 larrFiles = FileIO.FileSystem.GetFiles(pcDirPath, FileIO.SearchOption.SearchTopLevelOnly, "*" & C_DEPLOY_EXTENTION)
-                For Each larrFilesDir In larrFiles
+                For Each lcFile In larrFiles
                     ' Dropping the last extension turns a.dll.rdeploy back into a.dll.
-                    FileIO.FileSystem.RenameFile(larrFilesDir, System.IO.Path.GetFileNameWithoutExtension(larrFilesDir))
+                    FileIO.FileSystem.RenameFile(lcFile, System.IO.Path.GetFileNameWithoutExtension(lcFile))
                 Next
             Case eExtensionAction.Add
                 ' Add renames every file at this level except Version.ini. The name check is case
                 ' insensitive.
                 larrFiles = FileIO.FileSystem.GetFiles(pcDirPath, FileIO.SearchOption.SearchTopLevelOnly, "*.*")
-                For Each larrFilesDir In larrFiles
-                    If Not System.IO.Path.GetFileName(larrFilesDir).Trim.Equals(_InfoFileName, StringComparison.InvariantCultureIgnoreCase) Then
-                        FileIO.FileSystem.RenameFile(larrFilesDir, System.IO.Path.GetFileName(larrFilesDir) & C_DEPLOY_EXTENTION)
+                For Each lcFile In larrFiles
+                    If Not System.IO.Path.GetFileName(lcFile).Trim.Equals(_InfoFileName, StringComparison.InvariantCultureIgnoreCase) Then
+                        FileIO.FileSystem.RenameFile(lcFile, System.IO.Path.GetFileName(lcFile) & C_DEPLOY_EXTENTION)
                     End If
                 Next
         End Select
@@ -595,20 +595,20 @@ Public Class R_UpVersion
             _IniFile.AddSection(C_ONDEMAND_ASSEMBLY)
 
             'Add all list files asembly
-            For Each lcPrgmDir As String In System.IO.Directory.GetFiles(lcTrgDir & "\" & ONDEMAND_DIRECTORY, "*.dll")
+            For Each lcPrgmFile As String In System.IO.Directory.GetFiles(lcTrgDir & "\" & ONDEMAND_DIRECTORY, "*.dll")
                 'Add files assembly
                 _IniFile.SetKeyValue(
                                         C_ONDEMAND_ASSEMBLY,
-                                        IO.Path.GetFileName(lcPrgmDir),
-                                        IO.File.GetLastWriteTime(lcPrgmDir.Trim).ToString(C_DATETIME_FORMAT) & "|",
+                                        IO.Path.GetFileName(lcPrgmFile),
+                                        IO.File.GetLastWriteTime(lcPrgmFile.Trim).ToString(C_DATETIME_FORMAT) & "|",
                                         False
                                     )
 
                 'Direktori juga mengandung Reference Files
                 CreateReferenceAssembly(
                                         lcTrgDir & "\" & ONDEMAND_DIRECTORY,
-                                        IO.Path.GetFileNameWithoutExtension(lcPrgmDir),
-                                        IO.Path.GetFileNameWithoutExtension(lcPrgmDir),
+                                        IO.Path.GetFileNameWithoutExtension(lcPrgmFile),
+                                        IO.Path.GetFileNameWithoutExtension(lcPrgmFile),
                                         True
                                        )
             Next
@@ -675,7 +675,7 @@ Public Class R_UpVersion
     Private Shared Function GetLastVersion(pcVersion As String) As String
         Dim larrVersion() As String, liVersionNumber As Integer = 0,
             llDone As Boolean = False,
-            liVersionLimit As Integer, lcDirectoryPath As String = String.Empty,
+            liVersionLimit As Integer,
             lcLastVersion As String = String.Empty
 
         Try
@@ -773,20 +773,20 @@ Public Class R_UpVersion
             _IniFile.AddSection(C_ONDEMAND_ASSEMBLY)
 
             'Add all list files asembly
-            For Each lcPrgmDir As String In System.IO.Directory.GetFiles(pcResultFolder & "\" & ONDEMAND_DIRECTORY, "*.dll")
+            For Each lcPrgmFile As String In System.IO.Directory.GetFiles(pcResultFolder & "\" & ONDEMAND_DIRECTORY, "*.dll")
                 'Add files assembly
                 _IniFile.SetKeyValue(
                                         C_ONDEMAND_ASSEMBLY,
-                                        System.IO.Path.GetFileName(lcPrgmDir),
-                                        System.IO.File.GetLastWriteTime(lcPrgmDir.Trim).ToString(C_DATETIME_FORMAT) & "|",
+                                        System.IO.Path.GetFileName(lcPrgmFile),
+                                        System.IO.File.GetLastWriteTime(lcPrgmFile.Trim).ToString(C_DATETIME_FORMAT) & "|",
                                         False
                                     )
 
                 'Direktori juga mengandung Reference Files
                 CreateReferenceAssembly(
                                         pcResultFolder & "\" & ONDEMAND_DIRECTORY,
-                                        System.IO.Path.GetFileNameWithoutExtension(lcPrgmDir),
-                                        System.IO.Path.GetFileNameWithoutExtension(lcPrgmDir),
+                                        System.IO.Path.GetFileNameWithoutExtension(lcPrgmFile),
+                                        System.IO.Path.GetFileNameWithoutExtension(lcPrgmFile),
                                         True
                                        )
             Next
